@@ -2412,6 +2412,20 @@ Partial Public Class ComRibbon
         End Try
     End Sub
 
+    ''' <summary>
+    ''' Writes IsMinimized as "True" or "False", keyed by m_strAsm, for SetRibbonSize to read back
+    ''' with CBool. Any exception drops the save silently, as in SaveQAT.
+    ''' </summary>
+    Private Sub SaveRibbonSize(ByVal sender As Object, ByVal e As System.EventArgs)
+
+        Try
+            MinimizedConfigValue(m_strAsm) = Me.IsMinimized.ToString
+
+        Catch ex As Exception
+
+        End Try
+    End Sub
+
 #End Region
 
 #End Region
