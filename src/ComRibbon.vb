@@ -2150,7 +2150,7 @@ Partial Public Class ComRibbon
 #Region "アプリケーションメニュー"
     ''' <summary>
     ''' The application menu holds only the close button. Its click raises
-    ''' ButtonClicked("bAppClose"), and it takes the E key tip.
+    ''' ButtonClicked("bAppClose") and then Close, and it takes the E key tip.
     ''' </summary>
     Private Function SetAppMenu() As Boolean
 
@@ -2177,6 +2177,7 @@ Partial Public Class ComRibbon
                 End Select
 
                 AddHandler CloseButton.Click, AddressOf ButtonToolClicked
+                AddHandler CloseButton.Click, AddressOf aplBtnClose_Click
                 Return CloseButton
 
             End Function
