@@ -524,7 +524,7 @@ Partial Public Class ComRibbon
             If p_strId = STR_RIBBON_BTN_HELP_APP Then
 
                 Dim sstrExcutePath As String = System.IO.Path.GetDirectoryName(Reflection.Assembly.GetExecutingAssembly.Location)
-                Dim strHelp As String = ""
+                Dim strHelp As String = System.IO.Path.Combine(sstrExcutePath, STR_HELP_FILE_GARREVAN)
                 Dim strApp As String = Application.Current.ToString
                 If strHelp <> "" Then
                     If MdlFile.IsFileExistsCreate(strHelp, False) = False Then
