@@ -1346,13 +1346,13 @@ Partial Public Class ComRibbon
                         Exit Try
                     End If
 
-                    For Each minElm As XmlElement In grpElm.ChildNodes
+                    For Each minElm As XmlElement In grpElm.SelectNodes("*")
 
                         If AddElement(minElm) = False Then
                             Exit Try
                         End If
 
-                        For Each subElm As XmlElement In minElm.ChildNodes
+                        For Each subElm As XmlElement In minElm.SelectNodes("*")
 
                             If AddElement(subElm) = False Then
                                 Exit Try
@@ -1411,7 +1411,7 @@ Partial Public Class ComRibbon
         ' then item, then sub-item. Each level must be created before its children, because every
         ' child is attached to Me.Tabs.Last.RibbonGroups.Last or to its last item.
         Try
-            For Each xtmRoot As XmlElement In m_xdcData
+            For Each xtmRoot As XmlElement In m_xdcData.SelectNodes("*")
 
                 'XMLの指定に間違いがある場合は起動しない
                 If xtmRoot.Name <> "ribbon" Then
@@ -1419,7 +1419,7 @@ Partial Public Class ComRibbon
                     Return False
                 End If
 
-                For Each tabElm As XmlElement In xtmRoot
+                For Each tabElm As XmlElement In xtmRoot.SelectNodes("*")
 
                     '↓★★★ 20130524 START ★★★
                     '↓Qatボタンを選択とみなしてカウントアップする処理修正 ★★★
@@ -1440,7 +1440,7 @@ Partial Public Class ComRibbon
                     'コントロールの作成
                     blnResult = blnResult Or Not AddItem(stcItem)
 
-                    For Each grpElm As XmlElement In tabElm
+                    For Each grpElm As XmlElement In tabElm.SelectNodes("*")
 
                         'STC_ITEM変数初期化
                         stcItem = New STC_ITEM
@@ -1463,7 +1463,7 @@ Partial Public Class ComRibbon
                         End If
 
 
-                        For Each minElm As XmlElement In grpElm
+                        For Each minElm As XmlElement In grpElm.SelectNodes("*")
 
                             'STC_ITEM変数初期化
                             stcItem = New STC_ITEM
@@ -1520,7 +1520,7 @@ Partial Public Class ComRibbon
 
                                     End Select
 
-                                    For Each subElm As XmlElement In minElm
+                                    For Each subElm As XmlElement In minElm.SelectNodes("*")
 
                                         'STC_ITEM変数初期化
                                         stcItem = New STC_ITEM
@@ -1550,7 +1550,7 @@ Partial Public Class ComRibbon
                                     'コントロールの作成
                                     blnResult = blnResult Or Not AddItem(stcItem)
 
-                                    For Each subElm As XmlElement In minElm
+                                    For Each subElm As XmlElement In minElm.SelectNodes("*")
 
                                         'STC_ITEM変数初期化
                                         stcItem = New STC_ITEM
@@ -1568,7 +1568,7 @@ Partial Public Class ComRibbon
                                     'コントロールの作成
                                     blnResult = blnResult Or Not AddItem(stcItem)
 
-                                    For Each subElm As XmlElement In minElm
+                                    For Each subElm As XmlElement In minElm.SelectNodes("*")
 
                                         'STC_ITEM変数初期化
                                         stcItem = New STC_ITEM
@@ -1588,7 +1588,7 @@ Partial Public Class ComRibbon
                                     'コントロールの作成
                                     blnResult = blnResult Or Not AddItem(stcItem)
 
-                                    For Each subElm As XmlElement In minElm
+                                    For Each subElm As XmlElement In minElm.SelectNodes("*")
 
                                         'STC_ITEM変数初期化
                                         stcItem = New STC_ITEM
@@ -1612,6 +1612,8 @@ Partial Public Class ComRibbon
         Catch ex As Exception
             m_expNow = ex
             MdlError.ShowErrorMessage(ex, "", "")
+            blnResult = True
+            HasError = True
         End Try
 
         'コントロール作成成功判定

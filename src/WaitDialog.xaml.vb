@@ -55,7 +55,7 @@ Public Class WaitDialog : Inherits Window
 
     Protected Overrides Sub OnSourceInitialized(e As EventArgs)
         MyBase.OnSourceInitialized(e)
-        ' Reassigning runs the setter again now that the window handle exists, so a False set
+        ' Reassigning runs the setter again now that the window handle exists, so a value set
         ' before showing takes effect on the X button.
         IsCloseButtonEnable = IsCloseButtonEnable
     End Sub
@@ -179,11 +179,7 @@ Public Class WaitDialog : Inherits Window
         Set(value As Boolean)
             m_blnCanUseClose = value
 
-            ' Only a False value is pushed to the window, so setting True after that does not turn
-            ' the X button back on.
-            If Not m_blnCanUseClose Then
-                COMLIBRARY.ComFunc.SetWindowCloseEnabled(Me, m_blnCanUseClose)
-            End If
+            COMLIBRARY.ComFunc.SetWindowCloseEnabled(Me, m_blnCanUseClose)
         End Set
     End Property
 
