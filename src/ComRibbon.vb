@@ -128,7 +128,7 @@ Partial Public Class ComRibbon
                     'タグ取得
                     Dim attr As XmlAttribute = emtItem.Attributes(strTag)
                     If attr IsNot Nothing Then
-                        strRetValue = attr.Value.ToString
+                        strRetValue = attr.Value
                     End If
 
                     Return strRetValue
@@ -241,7 +241,7 @@ Partial Public Class ComRibbon
     Public WriteOnly Property AppIcon() As String
         Set(ByVal value As String)
             Try
-                Me.ApplicationMenu.Image = CType(GetImageSource(value), ImageSource)
+                Me.ApplicationMenu.Image = GetImageSource(value)
             Catch ex As Exception
 
             End Try
@@ -339,7 +339,7 @@ Partial Public Class ComRibbon
             Dim ctlTool As System.Windows.Controls.Control = Me.GetControl(strId)
             If ctlTool Is Nothing = False Then
                 If TypeOf ctlTool Is ComboEditorTool Then
-                    Dim oStkPnl As StackPanel = TryCast(CType(ctlTool, ComboEditorTool).Parent, StackPanel)
+                    Dim oStkPnl As StackPanel = TryCast(ctlTool.Parent, StackPanel)
                     If oStkPnl Is Nothing = False Then
                         oStkPnl.Visibility = value
                     Else
@@ -1030,7 +1030,7 @@ Partial Public Class ComRibbon
                     ' A wrap-panel target gets the new control right after it in its parent, not
                     ' inside it.
                     Case GetType(ToolVerticalWrapPanel)
-                        Dim ctlParent As Panel = CType(TryCast(fwkParent.Parent, ToolVerticalWrapPanel), Panel)
+                        Dim ctlParent As Panel = TryCast(fwkParent.Parent, ToolVerticalWrapPanel)
                         Dim intIdx As Integer = ctlParent.Children.IndexOf(fwkParent)
 
                         ctlParent.Children.Insert(intIdx + 1, p_ctlTool)
@@ -1716,7 +1716,7 @@ Partial Public Class ComRibbon
             ' radio, x = check, c = combo, b = button, i = combo item, e = text editor. Any other
             ' letter leaves the item a tab.
             If p_stcIten.enmKind = ENM_KIND.TabItem AndAlso p_stcIten.strId.Substring(0, 1) <> "t" Then
-                Select Case CStr(p_stcIten.strId.Substring(0, 1))
+                Select Case p_stcIten.strId.Substring(0, 1)
                     Case "g"
                         p_stcIten.enmKind = ENM_KIND.Group
 
@@ -1848,7 +1848,7 @@ Partial Public Class ComRibbon
                     grp.Id = stcItem.strId
 
                     '画像取得
-                    grp.SmallImage = CType(GetImageSource(stcItem.strImage), ImageSource)
+                    grp.SmallImage = GetImageSource(stcItem.strImage)
 
                     If String.IsNullOrEmpty(stcItem.strHelp) = False Then
                         '詳細表示設定
@@ -1864,7 +1864,7 @@ Partial Public Class ComRibbon
                 Case ENM_KIND.Button
                     Dim btn As New ButtonTool()
 
-                    btn.SmallImage = CType(GetImageSource(stcItem.strImage), ImageSource)
+                    btn.SmallImage = GetImageSource(stcItem.strImage)
                     btn.Caption = stcItem.strCaption
                     btn.Id = stcItem.strId
                     btn.KeyTip = stcItem.strKeyTip
@@ -1940,7 +1940,7 @@ Partial Public Class ComRibbon
                     mnu.KeyTip = stcItem.strKeyTip
 
                     '画像取得
-                    mnu.SmallImage = CType(GetImageSource(stcItem.strImage), ImageSource)
+                    mnu.SmallImage = GetImageSource(stcItem.strImage)
                     ' The menu is added directly to the group so that MenuItem can find it as the
                     ' group's last item.
                     Me.Tabs.Last.RibbonGroups.Last.Items.Add(mnu)
@@ -1975,7 +1975,7 @@ Partial Public Class ComRibbon
                     ' never shows the default image.
                     If String.IsNullOrEmpty(stcItem.strImage) = False Then
                         '画像設定をしているケースのみ
-                        chk.SmallImage = CType(GetImageSource(stcItem.strImage), ImageSource)
+                        chk.SmallImage = GetImageSource(stcItem.strImage)
                     End If
 
                     If String.IsNullOrEmpty(stcItem.strHelp) = False Then
@@ -2020,7 +2020,7 @@ Partial Public Class ComRibbon
 
                     Dim btn As RadioButtonTool = New RadioButtonTool
 
-                    btn.SmallImage = CType(GetImageSource(stcItem.strImage), ImageSource)
+                    btn.SmallImage = GetImageSource(stcItem.strImage)
                     btn.Id = stcItem.strId
                     btn.Content = stcItem.strCaption
                     btn.KeyTip = stcItem.strKeyTip
@@ -2073,7 +2073,7 @@ Partial Public Class ComRibbon
                     If String.IsNullOrEmpty(stcItem.strHelp) = False Then
                         btn.ToolTip = stcItem.strHelp
                     End If
-                    btn.SmallImage = CType(GetImageSource(stcItem.strImage), ImageSource)
+                    btn.SmallImage = GetImageSource(stcItem.strImage)
                     mnu.Items.Add(btn)
 
                     AddHandler btn.Click, AddressOf ButtonToolClicked
@@ -2173,7 +2173,7 @@ Partial Public Class ComRibbon
 
                         CloseButton.Id = strBtnID
                         CloseButton.Caption = "終了"
-                        CloseButton.SmallImage = CType(GetImageSource("操作_End.ico"), ImageSource)
+                        CloseButton.SmallImage = GetImageSource("操作_End.ico")
                         CloseButton.KeyTip = "E"
 
                 End Select
