@@ -475,8 +475,7 @@ Partial Public Class ComRibbon
     ''' FindResource throws for a missing key.
     ''' </summary>
     Public Sub New()
-        Dim p_strURI As String = "pack://application:,,,/COMCONTROL;component/ResRibbon.xaml"
-        Me.Resources.Source = New Uri(p_strURI)
+        Me.Resources.Source = New Uri("pack://application:,,,/COMCONTROL;component/ResRibbon.xaml")
         DesignerProperties.GetIsInDesignMode(Me)
 
         'メンバ初期化
@@ -559,8 +558,7 @@ Partial Public Class ComRibbon
             If cbxTool.Value Is Nothing Then
                 Return
             End If
-            Dim SaveValue As Object = cbxTool.Value
-            strKey = SaveValue.ToString
+            strKey = cbxTool.Value.ToString
         End If
 
         cbxTool.IsDropDownOpen = False
@@ -1389,8 +1387,7 @@ Partial Public Class ComRibbon
         Dim blnResult As Boolean = False
 
         If IsNothing(m_xdcData) Then
-            Dim strErrMsg As String = "リボンアイテムが存在しません"
-            ShowErrorMessage(strErrMsg)
+            ShowErrorMessage("リボンアイテムが存在しません")
             Return Nothing
         End If
 
@@ -1990,7 +1987,7 @@ Partial Public Class ComRibbon
 
                 Case ENM_KIND.RadioButton
                     '↓★★★ 20130318 Upd START ★★★
-                    Dim pnlFlgParent As New StackPanel
+                    Dim pnlFlgParent As StackPanel
                     Dim intChildIdx As Integer = Me.Tabs.Last.RibbonGroups.Last.Items.Count - 1
                     pnlFlgParent = CType(Me.Tabs.Last.RibbonGroups.Last.Items.Item(intChildIdx), StackPanel)
 
@@ -2036,7 +2033,7 @@ Partial Public Class ComRibbon
                     '↑★★★ 20130318 Upd End ★★★
                 Case ENM_KIND.ComboItem
                     '作成種別により処理を切り替える
-                    Dim pnlParent As New ToolVerticalWrapPanel
+                    Dim pnlParent As ToolVerticalWrapPanel
 
                     Dim intChildIdx As Integer = Me.Tabs.Last.RibbonGroups.Last.Items.Count - 1
 
@@ -2160,7 +2157,7 @@ Partial Public Class ComRibbon
         Dim blnResult As Boolean = Nothing
 
         Try
-            Dim CloseButton As New ButtonTool
+            Dim CloseButton As ButtonTool
 
 
             Dim CreateCloseButton = _
@@ -2218,8 +2215,6 @@ Partial Public Class ComRibbon
     End Function
 
     Private Function GetRibbonGroup(ByVal p_strId As String, ByVal p_tabObj As RibbonTabItem) As Control
-        Dim ctlRet As Control = Nothing
-
         '存在する場合、対象のグループをリターン
         For Each grpItem As RibbonGroup In p_tabObj.RibbonGroups
             If grpItem.Id.ToString = p_strId Then
@@ -2228,7 +2223,7 @@ Partial Public Class ComRibbon
         Next
 
         '存在しない場合、Nothingをリターン
-        Return ctlRet
+        Return Nothing
 
     End Function
 
