@@ -1009,9 +1009,7 @@ Partial Public Class ComRibbon
 
             'グループの一つ目として追加
             If p_blnInsFirstByGroup Then
-                ' Returning Nothing from this Boolean function gives False when the target is not
-                ' found.
-                If fwkParent Is Nothing Then Return Nothing
+                If fwkParent Is Nothing Then Return False
                 Select Case fwkParent.GetType
                     ' On a tab, only a RibbonGroup is inserted, and it goes first. Any other
                     ' control is silently ignored, and the result is still True.
@@ -1034,7 +1032,7 @@ Partial Public Class ComRibbon
                         ctlParent.Children.Insert(intIdx + 1, p_ctlTool)
 
                     Case Else
-                        Return Nothing
+                        Return False
 
                 End Select
 
@@ -1388,16 +1386,14 @@ Partial Public Class ComRibbon
 
         If IsNothing(m_xdcData) Then
             ShowErrorMessage("リボンアイテムが存在しません")
-            Return Nothing
+            Return False
         End If
 
 
         'メニュー作成
         If SetAppMenu() = False Then
             ShowErrorMessage("アプリケーションボタンの作成に失敗しました")
-            ' Returning Nothing from a Boolean function gives False, so a missing menu counts as a
-            ' failed build.
-            Return Nothing
+            Return False
         End If
 
         Dim stcItem As STC_ITEM
@@ -2153,8 +2149,7 @@ Partial Public Class ComRibbon
     ''' </summary>
     Private Function SetAppMenu() As Boolean
 
-        ' Nothing here means False, so any exception reports failure.
-        Dim blnResult As Boolean = Nothing
+        Dim blnResult As Boolean = False
 
         Try
             Dim CloseButton As ButtonTool
