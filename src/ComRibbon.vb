@@ -513,14 +513,14 @@ Partial Public Class ComRibbon
     ''' </summary>
     Private Sub ButtonToolClicked(ByVal sender As Object, ByVal e As System.Windows.RoutedEventArgs)
 
-        Dim p_strId As String = ""
+        Dim strId As String = ""
 
         Dim ctlBtn As ButtonTool = TryCast(sender, ButtonTool)
 
         If ctlBtn.Id Is Nothing = False Then
-            p_strId = ctlBtn.Id
+            strId = ctlBtn.Id
 
-            If p_strId = STR_RIBBON_BTN_HELP_APP Then
+            If strId = STR_RIBBON_BTN_HELP_APP Then
 
                 Dim sstrExcutePath As String = System.IO.Path.GetDirectoryName(Reflection.Assembly.GetExecutingAssembly.Location)
                 Dim strHelp As String = System.IO.Path.Combine(sstrExcutePath, STR_HELP_FILE_GARREVAN)
@@ -535,7 +535,7 @@ Partial Public Class ComRibbon
                 End If
             End If
         End If
-        RaiseEvent ButtonClicked(p_strId)
+        RaiseEvent ButtonClicked(strId)
     End Sub
 
 #End Region
@@ -548,13 +548,13 @@ Partial Public Class ComRibbon
     ''' </summary>
     Private Sub ComboChanged(ByVal sender As Object, ByVal e As Windows.RoutedPropertyChangedEventArgs(Of Object))
 
-        Dim p_strId As String = ""
+        Dim strId As String = ""
         Dim strKey As String = ""
 
         Dim cbxTool As ComboEditorTool = TryCast(sender, ComboEditorTool)
 
         If cbxTool.Id Is Nothing = False Then
-            p_strId = cbxTool.Id
+            strId = cbxTool.Id
             If cbxTool.Value Is Nothing Then
                 Return
             End If
@@ -562,7 +562,7 @@ Partial Public Class ComRibbon
         End If
 
         cbxTool.IsDropDownOpen = False
-        RaiseEvent ComboSelected(p_strId, strKey)
+        RaiseEvent ComboSelected(strId, strKey)
     End Sub
 
 #End Region
@@ -571,22 +571,22 @@ Partial Public Class ComRibbon
 
     Private Sub CheckBoxToolChecked(ByVal sender As Object, ByVal e As System.Windows.RoutedEventArgs)
 
-        Dim p_strId As String = ""
+        Dim strId As String = ""
         Dim ctlChkBox As CheckBoxTool = TryCast(sender, CheckBoxTool)
         If ctlChkBox.Id Is Nothing = False Then
-            p_strId = ctlChkBox.Id
+            strId = ctlChkBox.Id
         End If
-        RaiseEvent CheckBoxChecked(p_strId)
+        RaiseEvent CheckBoxChecked(strId)
     End Sub
 
     Private Sub CheckBoxToolUnChecked(ByVal sender As Object, ByVal e As System.Windows.RoutedEventArgs)
 
-        Dim p_strId As String = ""
+        Dim strId As String = ""
         Dim ctlChkBox As CheckBoxTool = TryCast(sender, CheckBoxTool)
         If ctlChkBox.Id Is Nothing = False Then
-            p_strId = ctlChkBox.Id
+            strId = ctlChkBox.Id
         End If
-        RaiseEvent CheckBoxUnChecked(p_strId)
+        RaiseEvent CheckBoxUnChecked(strId)
     End Sub
 
 
@@ -595,23 +595,23 @@ Partial Public Class ComRibbon
 #Region "ラジオボタン"
 
     Private Sub RadioButtoChecked(ByVal sender As Object, ByVal e As System.Windows.RoutedEventArgs)
-        Dim p_strId As String = ""
+        Dim strId As String = ""
 
         'タイプにより、処理を切り分けで行う
         If sender.GetType = GetType(RadioButtonTool) Then
             Dim tml As RadioButtonTool = TryCast(sender, RadioButtonTool)
             If tml.Id Is Nothing = False Then
-                p_strId = tml.Id
+                strId = tml.Id
             End If
         Else
             Dim ctlRadio As RadioButton = TryCast(sender, RadioButton)
             If ctlRadio.Name Is Nothing = False Then
-                p_strId = ctlRadio.Name
+                strId = ctlRadio.Name
             End If
         End If
 
 
-        RaiseEvent RadioButtonChecked(p_strId)
+        RaiseEvent RadioButtonChecked(strId)
 
     End Sub
 
@@ -939,7 +939,7 @@ Partial Public Class ComRibbon
     Public Sub SetComboItem(ByVal p_strCombo As String, ByVal p_dicItem As Dictionary(Of String, String))
         ' The ID must name an existing combo. The XML items are replaced, and dictionary order is
         ' kept.
-        Dim cmbInvitId As ComboEditorTool = CType(Me.GetControl(p_strCombo), ComboEditorTool)
+        Dim cmbTarget As ComboEditorTool = CType(Me.GetControl(p_strCombo), ComboEditorTool)
         Dim cmbListItem As ComboBoxDataItem
         Dim oItemList As New LinkedList(Of ComboBoxDataItem)
 
@@ -949,7 +949,7 @@ Partial Public Class ComRibbon
             cmbListItem.DisplayText = kvp.Value
             oItemList.AddLast(cmbListItem)
         Next
-        cmbInvitId.ItemsSource = oItemList
+        cmbTarget.ItemsSource = oItemList
     End Sub
 
     ''' <summary>コンボボックスへ表示アイテムをセットする(キーをコード・テキストを名称に変換)
@@ -960,7 +960,7 @@ Partial Public Class ComRibbon
     ''' <param name="p_dicItem">    </param>
     ''' <remarks></remarks>
     Public Sub SetComboItemDesc(ByVal p_strCombo As String, ByVal p_dicItem As Dictionary(Of String, String))
-        Dim cmbInvitId As ComboEditorTool = CType(Me.GetControl(p_strCombo), ComboEditorTool)
+        Dim cmbTarget As ComboEditorTool = CType(Me.GetControl(p_strCombo), ComboEditorTool)
         Dim cmbListItem As ComboBoxDataItem
         Dim oItemList As New LinkedList(Of ComboBoxDataItem)
 
@@ -974,7 +974,7 @@ Partial Public Class ComRibbon
             cmbListItem.DisplayText = kvp.Value
             oItemList.AddLast(cmbListItem)
         Next
-        cmbInvitId.ItemsSource = oItemList
+        cmbTarget.ItemsSource = oItemList
     End Sub
 
 
@@ -1067,10 +1067,10 @@ Partial Public Class ComRibbon
 
                 Case GetType(RibbonGroup)
                     Dim ctlParent As RibbonTabItem = TryCast(fwkParent.Parent, RibbonTabItem)
-                    Dim grpIdx As RibbonGroup = CType(fwkParent, RibbonGroup)
+                    Dim grpTarget As RibbonGroup = CType(fwkParent, RibbonGroup)
                     ' The inserted control must be a RibbonGroup when the target is a group.
                     Dim grpAdd As RibbonGroup = CType(p_ctlTool, RibbonGroup)
-                    Dim intIdx As Integer = ctlParent.RibbonGroups.IndexOf(grpIdx)
+                    Dim intIdx As Integer = ctlParent.RibbonGroups.IndexOf(grpTarget)
 
                     ctlParent.RibbonGroups.Insert(intIdx + 1, grpAdd)
 
@@ -1167,8 +1167,8 @@ Partial Public Class ComRibbon
         ' When the list is empty, the key stays as it was, starting as "".
         If m_blnQatUseable Then
             If COMLIBRARY.ComVal.WindowInfomations.Any Then
-                Dim e = COMLIBRARY.ComVal.WindowInfomations.First
-                m_strAsm = e.strAssenbly & "." & e.strClass
+                Dim stcWindow = COMLIBRARY.ComVal.WindowInfomations.First
+                m_strAsm = stcWindow.strAssenbly & "." & stcWindow.strClass
             End If
 
 
@@ -1181,13 +1181,13 @@ Partial Public Class ComRibbon
                 ' entry is skipped, bSave is restored as a tool and gEdit as a group.
                 Dim ary = strConfg.Split("/"c).ToList
                 Dim tool As QatPlaceholderTool
-                For Each e3 In ary
+                For Each strId In ary
                     tool = New QatPlaceholderTool
-                    tool.TargetId = e3
-                    If Not String.IsNullOrEmpty(e3) Then
+                    tool.TargetId = strId
+                    If Not String.IsNullOrEmpty(strId) Then
                         ' IDs starting with "g" are groups, following the same prefix rule as
                         ' GetXMLInSTCItem.
-                        Select Case e3.Substring(0, 1)
+                        Select Case strId.Substring(0, 1)
                             Case "g"
                                 tool.TargetType = QatPlaceholderToolType.RibbonGroup
                             Case Else
@@ -1225,8 +1225,8 @@ Partial Public Class ComRibbon
     Public Sub SetRibbonSize()
 
         If COMLIBRARY.ComVal.WindowInfomations.Any Then
-            Dim obj = COMLIBRARY.ComVal.WindowInfomations.First
-            m_strAsm = obj.strAssenbly & "." & obj.strClass
+            Dim stcWindow = COMLIBRARY.ComVal.WindowInfomations.First
+            m_strAsm = stcWindow.strAssenbly & "." & stcWindow.strClass
         End If
 
         ' An empty or missing entry means the ribbon is not minimized. Otherwise the stored text
